@@ -70,8 +70,9 @@ Public Class CircuitiTessFid
     End Function
 
     Public Sub AddItem(ByRef Item As CircuitoTessFid)
-        Dim objSPP As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspInsPuntoVendita", "@TimeStampCol", "@IDPV") With {
-            .ParametersName = {}, .ParametersValue = {}}
+        Dim objSPP As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspInsCircuitoTessFid", "@TimeStampCol", "@IDCircuitoTessFid") With {
+            .ParametersName = {"@Codice", "@Descrizione", "@Nota", "@TimeStampCol", "@IDCircuitoTessFid"},
+            .ParametersValue = {Item.Codice, Item.Descrizione, Item.Nota, Nothing, -1}}
 
         Dim objSSQLSrv As New TPSqlServer.MSSqlServer
         objSSQLSrv.ExecStoredProcedure(objSPP, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.None, 360)
@@ -81,8 +82,9 @@ Public Class CircuitiTessFid
     End Sub
 
     Public Sub UpdItem(ByRef Item As CircuitoTessFid)
-        Dim objSPP As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspUpdPuntoVendita", "@TimeStampCol", Nothing) With {
-            .ParametersName = {}, .ParametersValue = {}}
+        Dim objSPP As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspUpdCircuitoTessFid", "@TimeStampCol", Nothing) With {
+            .ParametersName = {"@IDCircuitoTessFid", "@Codice", "@Descrizione", "@Nota", "@OriginalTimeStampCol", "@TimeStampCol"},
+            .ParametersValue = {Item.ID, Item.Codice, Item.Descrizione, Item.Nota, Item.TimeStamp, Nothing}}
 
         Dim objSSQLSrv As New TPSqlServer.MSSqlServer
         objSSQLSrv.ExecStoredProcedure(objSPP, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.None, 360)
@@ -91,8 +93,8 @@ Public Class CircuitiTessFid
     End Sub
 
     Public Sub DelItem(ByRef Item As CircuitoTessFid)
-        Dim objSPP As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspDelPuntoVendita", Nothing, Nothing)
-        objSPP.ParametersName = {"@IDPV", "@TimeStampCol"}
+        Dim objSPP As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspDelCircuitoTessFid", Nothing, Nothing)
+        objSPP.ParametersName = {"@IDCircuitoTessFid", "@TimeStampCol"}
         objSPP.ParametersValue = {Item.ID, Item.TimeStamp}
 
         Dim objSSQLSrv As New TPSqlServer.MSSqlServer

@@ -182,7 +182,7 @@ Public Class LogicaGestFid
                                         "IDClienteFid",
                                         "viewClienteFidelity",
                                         "IDClienteFid")
-            SQLQuery += String.Format(" INNER JOIN Utente On Utente.IDUtente = {0}",
+            If IDUtente <> -1 Then SQLQuery += String.Format(" INNER JOIN Utente On Utente.IDUtente = {0}",
                                        IDUtente)
             If Not String.IsNullOrEmpty(Filter) Then SQLQuery += " WHERE " & Filter
 

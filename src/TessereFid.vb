@@ -132,10 +132,10 @@ Public Class TessereFid
         Dim STP As New MSSqlServer.StoredProcedureProperty("uspGeneraTessereFidelity", Nothing, Nothing)
         STP.ParametersName = {"@IDPV", "@IDCircuitoTessFid", "@IDCategoriaTessFid",
             "@ProgIniziale", "@NumTessere", "@LenghtCodTess", "@PrefCostante", "@FLWithCheckDigit",
-            "@DataCreazione", "@AnniValidita"}
+            "@DataCreazione", "@AnniValidita", "@PassPhrase"}
         STP.ParametersValue = {IDPV, IDCircuitoTessFid, IDCategoriaTessFid,
             ProgressivoIniziale, NumTessere, 13, PrefissoCostante, True,
-            DataCreazione, AnniValidita}
+            DataCreazione, AnniValidita, _strPassPhrase}
 
         Dim dbMan As New MSSqlServer()
         dbMan.ExecStoredProcedure(STP, _DBConn, MSSqlServer.ReturnValueType.NumRowAffected, 360)
