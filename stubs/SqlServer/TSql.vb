@@ -30,12 +30,11 @@ Module TSql
         Return If(Top Is Nothing, Result, Result & " LIMIT " & Top)
     End Function
 
-    ' SQL Server's datetime keeps three-hundredths of a second, and a literal compared with it is rounded to them;
-    ' the stand-in keeps the millisecond that each of them begins (as its DATETIMN parameters do).
+    ' A literal compared with a datetime is rounded to its ticks, as SQL Server does (see TdsColumn.DatetimeTicks).
     Private Function DatetimeLiteral(Literal As String) As String
         Dim dt As Date = Date.ParseExact(Literal, "\'yyyyMMdd HH:mm:ss.fff\'", CultureInfo.InvariantCulture)
-        Dim Ticks As Integer = (dt.Millisecond * 3 + 5) \ 10
-        Return dt.AddMilliseconds(Ticks * 10 \ 3 - dt.Millisecond).ToString("\'yyyyMMdd HH:mm:ss.fff\'", CultureInfo.InvariantCulture)
+        Dim Milliseconds As Long = TdsColumn.TickMilliseconds(TdsColumn.DatetimeTicks(dt.Millisecond))
+        Return dt.AddMilliseconds(Milliseconds - dt.Millisecond).ToString("\'yyyyMMdd HH:mm:ss.fff\'", CultureInfo.InvariantCulture)
     End Function
 
     ' Every name written with capitals, by its lower-case form: PostgreSQL folds unquoted names to lower case.

@@ -35,9 +35,10 @@ Class TdsWriter
     Private Sub Token(Type As Byte, Body As Action(Of TdsWriter))
         Dim Content As New TdsWriter
         Body(Content)
+        Dim Data As Byte() = Content.ToArray()
         Write(Type)
-        Write(CUShort(Content.ToArray().Length))
-        Write(Content.ToArray())
+        Write(CUShort(Data.Length))
+        Write(Data)
     End Sub
 
     ' Database (1) and packet size (4) are texts; the collation (7) is bytes.
@@ -168,6 +169,16 @@ Class TdsColumn
         End If
     End Sub
 
+    ' SQL Server's datetime keeps three-hundredths of a second (ticks), rounding half up;
+    ' the stand-in stores the millisecond at which a tick begins.
+    Public Shared Function DatetimeTicks(Milliseconds As Double) As Long
+        Return CLng(Math.Round(Milliseconds * 3 / 10, MidpointRounding.AwayFromZero))
+    End Function
+
+    Public Shared Function TickMilliseconds(Ticks As Long) As Long
+        Return Ticks * 10 \ 3
+    End Function
+
     Public Sub WriteTypeInfo(w As TdsWriter)
         w.Write(_Type)
         Select Case _Type
@@ -220,7 +231,7 @@ Class TdsColumn
             Case DATETIMN
                 ' days since 1900-01-01 and three-hundredths of a second
                 Dim dt As Date = If(TypeOf Value Is DateOnly, DirectCast(Value, DateOnly).ToDateTime(TimeOnly.MinValue), CDate(Value))
-                Dim Ticks As Long = CLng(Math.Round(dt.TimeOfDay.TotalMilliseconds * 0.3))
+                Dim Ticks As Long = DatetimeTicks(dt.TimeOfDay.TotalMilliseconds)
                 w.Write(_Length)
                 w.Write(CInt((dt.Date - New Date(1900, 1, 1)).Days + Ticks \ 25920000))
                 w.Write(CUInt(Ticks Mod 25920000))
@@ -295,7 +306,7 @@ Class TdsReader
                     Case Else
                         Dim dt As Date = If(b.Length = 4,
                             New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2)),
-                            New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(BitConverter.ToUInt32(b, 4) * 10L \ 3))
+                            New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(TdsColumn.TickMilliseconds(BitConverter.ToUInt32(b, 4))))
                         Return dt.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
                 End Select
             Case &H6A, &H6C
