@@ -224,6 +224,7 @@ Public Class ClientiFid
                 ret.TelMobile = rdr(TableField_TelMobile).ToString
                 ret.IndirizzoEMail = rdr(TableField_IndirizzoEMail).ToString
                 ret.Nota = rdr(TableField_Nota).ToString
+                ret.DescrTitolo = rdr(TableField_DescrTitolo).ToString
                 ret.TimeStamp = rdr(TableField_TimeStampCol)
             End If
 

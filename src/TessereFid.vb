@@ -336,6 +336,7 @@ Public Class TessereFid
             tf.CodPV = r(TableField_CodPV).ToString
             tf.Cognome = r("Cognome").ToString
             tf.Nome = r("Nome").ToString
+            tf.Nota = r("Nota").ToString
             tf.CodTessFidMadre = r(TableField_CodTessFidMadre).ToString
         End If
         r.Close()

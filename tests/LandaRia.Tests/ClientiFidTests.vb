@@ -8,8 +8,10 @@ Public Class ClientiFidTests
             Dim Item As ClientiFid.ClienteFid = Clienti.GetItem(Added.ID)
             Assert.Equal(("Mario", "Rossi", #5/17/1980#, ClientiFid.Professione.Insegnante), (Item.Nome, Item.Cognome, Item.DataNascita, Item.CodProfessione))
             Item.Citta = "Torino"
+            Item.CodTitolo = ClientiFid.Titolo.Dott
             Clienti.UpdItem(Item)
-            Assert.Equal("Torino", Clienti.GetItem(Added.ID).Citta)
+            Dim Updated As ClientiFid.ClienteFid = Clienti.GetItem(Added.ID)
+            Assert.Equal(("Torino", "Dott."), (Updated.Citta, Updated.DescrTitolo))
             Clienti.DelItem(Item)
             Assert.Equal(-1, Clienti.GetItem(Added.ID).ID)
         End Using

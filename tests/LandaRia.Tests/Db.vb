@@ -83,7 +83,8 @@ Public Module Make
         Return Item
     End Function
 
-    Public Function Tessera(IDPV As Integer, IDClienteFid As Integer, Optional Stato As TessereFid.Stato = TessereFid.Stato.Attiva, Optional IDTessFidMadre As Integer = -1) As TessereFid.TesseraFid
+    Public Function Tessera(IDPV As Integer, IDClienteFid As Integer, Optional Stato As TessereFid.Stato = TessereFid.Stato.Attiva, Optional IDTessFidMadre As Integer = -1,
+                            Optional Nota As String = "") As TessereFid.TesseraFid
         Dim Item As TessereFid.TesseraFid = Nothing
         Item.SetDefault()
         Item.Codice = "T" & Unique()
@@ -91,6 +92,7 @@ Public Module Make
         Item.IDClienteFid = IDClienteFid
         Item.Stato = Stato
         Item.IDTessFidMadre = IDTessFidMadre
+        Item.Nota = Nota
         Using Tessere As New TessereFid(Params, PassPhrase)
             Tessere.AddItem(Item)
         End Using

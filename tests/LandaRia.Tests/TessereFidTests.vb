@@ -15,15 +15,17 @@ Public Class TessereFidTests
     <Fact>
     Public Sub AddReadUpdateWithAndWithoutUser()
         Dim IDPV As Integer = NewPuntoVendita(), Cliente As ClientiFid.ClienteFid = Make.Cliente()
-        Dim Added As TessereFid.TesseraFid = Make.Tessera(IDPV, Cliente.ID)
+        Dim Added As TessereFid.TesseraFid = Make.Tessera(IDPV, Cliente.ID, Nota:="consegnata a mano")
         NewDescrizione(7, 22, CInt(TessereFid.Stato.Smarrimento), "Lost")
         Using Tessere As New TessereFid(Params, PassPhrase)
             Dim Item As TessereFid.TesseraFid = Tessere.GetItem(Added.ID)
-            Assert.Equal((Added.Codice, Cliente.ID, "Attiva", "Rossi", "Negozio"), (Item.Codice, Item.IDClienteFid, Item.DescrStato, Item.Cognome, Item.DescrPV))
+            Assert.Equal((Added.Codice, Cliente.ID, "Attiva", "Rossi", "Negozio", "consegnata a mano"),
+                         (Item.Codice, Item.IDClienteFid, Item.DescrStato, Item.Cognome, Item.DescrPV, Item.Nota))
             Assert.Equal(Cliente.ID, Tessere.GetItemIDClienteFid(Added.Codice))
             Item.Stato = TessereFid.Stato.Smarrimento
             Tessere.UpdItem(Item)
-            Assert.Equal("Smarrimento", Tessere.GetItem(Added.ID).DescrStato)
+            Dim Updated As TessereFid.TesseraFid = Tessere.GetItem(Added.ID)
+            Assert.Equal(("Smarrimento", "consegnata a mano"), (Updated.DescrStato, Updated.Nota))
             Assert.Equal("Lost", Tessere.GetItem(Added.ID, NewUtente(7)).DescrStato)
         End Using
     End Sub
