@@ -62,7 +62,7 @@ Public Class RaccolteFid
         Dim sSQL As String
         sSQL = String.Format("SELECT TOP 1 Codice FROM RaccoltaFidelity WHERE IDRaccoltaFid = {0}", IDRaccoltaFid)
         Dim oMSSQLSrv As New MSSqlServer
-        Dim _ret As String = oMSSQLSrv.ExecuteScalar(sSQL, _DBConn).ToString.Trim
+        Dim _ret As String = Convert.ToString(oMSSQLSrv.ExecuteScalar(sSQL, _DBConn)).Trim
         Return _ret
     End Function
 
@@ -99,18 +99,21 @@ Public Class RaccolteFid
         Dim ODRead As SqlClient.SqlDataReader = oMSSQLSrv.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, 360)
 
         Dim _item As RaccoltaFid : _item.SetDefault()
-        If ODRead.Read Then
-            _item.ID = ODRead.Item(TableField_ID)
-            _item.Codice = ODRead.Item(TableField_Codice).ToString
-            _item.Descrizione = ODRead.Item(TableField_Descrizione).ToString
-            _item.DataInizio = ODRead.Item(TableField_DataInizio)
-            _item.DataFine = ODRead.Item(TableField_DataFine)
-            _item.DataFineRitiroPremi = ODRead.Item(TableField_DataFineRitiroPremi)
-            _item.PrioritaCasse = ODRead.Item(TableField_PrioritaCasse)
-            _item.Nota = ODRead.Item(TableField_Nota).ToString
-            _item.TimeStamp = ODRead.Item(TableField_TimeStampCol)
-        End If
-        ODRead.Close()
+        Try
+            If ODRead.Read Then
+                _item.ID = ODRead.Item(TableField_ID)
+                _item.Codice = ODRead.Item(TableField_Codice).ToString
+                _item.Descrizione = ODRead.Item(TableField_Descrizione).ToString
+                _item.DataInizio = ODRead.Item(TableField_DataInizio)
+                _item.DataFine = ODRead.Item(TableField_DataFine)
+                _item.DataFineRitiroPremi = ODRead.Item(TableField_DataFineRitiroPremi)
+                _item.PrioritaCasse = ODRead.Item(TableField_PrioritaCasse)
+                _item.Nota = ODRead.Item(TableField_Nota).ToString
+                _item.TimeStamp = ODRead.Item(TableField_TimeStampCol)
+            End If
+        Finally
+            ODRead.Close()
+        End Try
 
         Return _item
     End Function
@@ -184,7 +187,7 @@ Public Class RaccolteFid
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

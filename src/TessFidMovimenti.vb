@@ -242,7 +242,7 @@ Public Class TessFidMovimenti
 			RetItem.IDPVExec = CType(DBR.Item(TableField_IDPVExec), Integer)
 			RetItem.IDPVDest = CType(DBR.Item(TableField_IDPVDest), Integer)
 			RetItem.Data = CType(DBR.Item(TableField_Data), Date)
-			RetItem.IDScontrino = CType(DBR.Item(TableField_IDScontrino), Integer)
+			RetItem.IDScontrino = CType(DBR.Item(TableField_IDScontrino), Long)
 			RetItem.NumRigaScontrino = CType(DBR.Item(TableField_NumRigaScontrino), Integer)
 			RetItem.IDRitiroArtPremio = CType(DBR.Item(TableField_IDRitiroArtPremio), Integer)
 			RetItem.Valore = CType(DBR.Item(TableField_Valore), Decimal)
@@ -284,7 +284,7 @@ Public Class TessFidMovimenti
 		DBM.ExecStoredProcedure(SP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
 
 		' Copia il nuovo ID ed il nuovo TimeStamp
-		Item.ID = CType(SP.IDFieldValue, Integer)
+		Item.ID = CType(SP.IDFieldValue, Long)
 		' The new timestamp is copied into Item, so the same structure can be passed straight to
 		' UpdItem without being read again.
 		Item.TimeStamp = SP.TimeStampFieldValue
@@ -401,14 +401,14 @@ Public Class TessFidMovimenti
 
 	''' <summary>
 	''' disposedValue makes a second call do nothing. The connection is closed, disposed and cleared
-	''' only when it is still open at that moment.
+	''' whatever its state, open, closed or broken.
 	''' </summary>
 	Protected Overridable Sub Dispose(disposing As Boolean)
 		If Not Me.disposedValue Then
 			If disposing Then
 
 				' Chiude le connessioni ai DB
-				If _DBConn.State = ConnectionState.Open Then
+				If _DBConn IsNot Nothing Then
 					_DBConn.Close()
 					_DBConn.Dispose()
 					_DBConn = Nothing

@@ -240,7 +240,7 @@ Public Class TessereFid
                 OldTF.Nota = $"Sostituzione con tessera '{NewCardCode}'"
             End If
             OldTF.Stato = Stato.Sostituzione
-            OldTF.Nota = Nota
+            OldTF.Nota = (OldTF.Nota + " " + Nota).Trim
             OldTF.Modificato = True
             Me.UpdItem(OldTF)
 
@@ -456,7 +456,7 @@ Public Class TessereFid
         strSqlSelect = GetSqlSelect()
         strSqlSelect = String.Format("{0} SELECT COUNT(*) FROM tmp ", strSqlSelect)
         If Not String.IsNullOrWhiteSpace(Filter) Then strSqlSelect += " WHERE " + Filter
-        Log.WriteLog(Log.LevelType.InfoDebug, Log.LoggerType.ELMAH, "TessereFidelity.GetPageCount: '" + strSqlSelect + "'", Nothing, Nothing)
+        Log.WriteLog(Log.LevelType.InfoDebug, Log.LoggerType.ELMAH, "TessereFidelity.GetPageCount: '" + Strings.Replace(strSqlSelect, _strPassPhrase, "***") + "'", Nothing, Nothing)
 
         Dim count As Integer = 0
         Dim intRowCount As Integer = CInt((New MSSqlServer).ExecuteScalar(strSqlSelect, _DBConn))
@@ -496,7 +496,7 @@ Public Class TessereFid
         Dim strSql As String = String.Format(
             "WITH tmp AS ({0}), tmp2 AS ({1}) SELECT {2} FROM tmp2 WHERE RowNum BETWEEN {3} AND {4} ORDER BY RowNum",
             strSqlSelect, strSqlCountAndRowNumber, TableField_ID, StartRow, EndRow)
-        Log.WriteLog(Log.LevelType.InfoDebug, Log.LoggerType.ELMAH, "TessereFidelity.GetPageIDs:         '" + strSql + "'", Nothing, Nothing)
+        Log.WriteLog(Log.LevelType.InfoDebug, Log.LoggerType.ELMAH, "TessereFidelity.GetPageIDs:         '" + Strings.Replace(strSql, _strPassPhrase, "***") + "'", Nothing, Nothing)
 
         Dim ic As New ObjectModel.Collection(Of Integer)
         Using r As SqlClient.SqlDataReader = (New MSSqlServer).ExecuteReader(strSql, _DBConn, CommandBehavior.SingleResult, 360)

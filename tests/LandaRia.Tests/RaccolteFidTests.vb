@@ -27,6 +27,7 @@ Public Class RaccolteFidTests
             Dim Made As Integer = Raccolte.GetItemID(Codice, MakeItem:=True)
             Assert.NotEqual(-1, Made)
             Assert.Equal(Codice, Raccolte.GetItemCode(Made))
+            Assert.Equal("", Raccolte.GetItemCode(-1))
             Assert.Equal("Raccolta Fidelity " & Codice, Raccolte.GetItem(Made).Descrizione)
             Assert.Equal(Made, Raccolte.GetItemID(Codice, MakeItem:=True))
         End Using

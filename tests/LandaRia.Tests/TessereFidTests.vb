@@ -41,8 +41,14 @@ Public Class TessereFidTests
             Assert.Equal({Cliente.ID, Cliente.ID, -1}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r(TessereFid.TableField_IDClienteFidEncoded))))
             Assert.Equal(2, Tessere.Count(ByCliente))
             Assert.Equal({Cards(1).ID, Cards(0).ID}, Tessere.GetItemIDs(ByCliente, "IDTessFid DESC"))
+            ' The pages' queries are logged, with the passphrase hidden.
+            Dim Logged As New IO.StringWriter, Listener As New TextWriterTraceListener(Logged)
+            Trace.Listeners.Add(Listener)
             Assert.Equal(2, Tessere.GetPageCount(2, ByPV))
             Assert.Equal({Cards(2).ID}, Tessere.GetPageIDs(2, 2, ByPV, TessereFid.TableField_ID))
+            Trace.Listeners.Remove(Listener)
+            Assert.Contains("GetPageIDs", Logged.ToString())
+            Assert.DoesNotContain(PassPhrase, Logged.ToString())
         End Using
     End Sub
 
