@@ -211,10 +211,10 @@ Public Class TessereFid
                 Return ReplaceResult.ErrNewCardDisabled
             End If
 
-            ' Se la nuova tessera non è associata a un cliente, l'associo al cliente della TF vecchia
-            If NewTF.IDClienteFid = -1 Then
+            ' Se la nuova tessera non è associata a un cliente, l'associo al cliente della TF vecchia (salvata dopo i controlli)
+            Dim NewTFSenzaCliente As Boolean = NewTF.IDClienteFid = -1
+            If NewTFSenzaCliente Then
                 NewTF.IDClienteFid = OldTF.IDClienteFid
-                UpdItem(NewTF)
             End If
 
             ' La vecchia e la nuova tessera devono essere associate allo stesso cliente Fidelity
@@ -232,6 +232,8 @@ Public Class TessereFid
                     Return LandaRia.TessereFid.ReplaceResult.ErrCardsCrossReference
                 End If
             End If
+
+            If NewTFSenzaCliente Then UpdItem(NewTF)
 
             ' Aggiorno la vecchia tessera come nuova tessera madre
             If CInt(OldTF.IDTessFidMadre) = -1 Then
