@@ -199,7 +199,7 @@ Public Class TessereFid
                 Return ReplaceResult.ErrOldCardCodeNotFound
             End If
             OldTF = GetItem(OldTF.ID, IDUtente)
-            If CInt(OldTF.Stato) <> CInt(Stato.Attiva) Then
+            If OldTF.Stato <> Stato.Attiva Then
                 Return ReplaceResult.ErrOldCardDisabled
             End If
             Dim NewTF As New TesseraFid With {.ID = MyBase.GetItemID(NewCardCode)}
@@ -207,7 +207,7 @@ Public Class TessereFid
                 Return ReplaceResult.ErrNewCardCodeNotFound
             End If
             NewTF = GetItem(NewTF.ID, IDUtente)
-            If CInt(NewTF.Stato) <> CInt(Stato.Attiva) Then
+            If NewTF.Stato <> Stato.Attiva Then
                 Return ReplaceResult.ErrNewCardDisabled
             End If
 
@@ -224,19 +224,19 @@ Public Class TessereFid
 
             ' La vecchia tessera non deve avere la tessera figlia come Tessera madre
             ' E NON deve avere la tessera figlia
-            If CInt(OldTF.IDTessFidMadre) <> -1 AndAlso CInt(OldTF.IDTessFidMadre) <> CInt(NewTF.ID) Then
+            If OldTF.IDTessFidMadre <> -1 AndAlso OldTF.IDTessFidMadre <> NewTF.ID Then
                 Return ReplaceResult.ErrCardsCrossReference
             Else
                 Dim arrIDTFFiglie() As Integer = ElencoIDTessFidFiglie(OldTF.ID)
                 If arrIDTFFiglie IsNot Nothing AndAlso arrIDTFFiglie.Length > 0 AndAlso Array.IndexOf(arrIDTFFiglie, NewTF.ID) <> -1 Then
-                    Return LandaRia.TessereFid.ReplaceResult.ErrCardsCrossReference
+                    Return ReplaceResult.ErrCardsCrossReference
                 End If
             End If
 
             If NewTFSenzaCliente Then UpdItem(NewTF)
 
             ' Aggiorno la vecchia tessera come nuova tessera madre
-            If CInt(OldTF.IDTessFidMadre) = -1 Then
+            If OldTF.IDTessFidMadre = -1 Then
                 OldTF.IDTessFidMadre = NewTF.ID
                 OldTF.Modificato = True
                 OldTF.Nota = $"Sostituzione con tessera '{NewCardCode}'"
@@ -352,7 +352,7 @@ Public Class TessereFid
             "@IDClienteFid", "@IDPV", "@IDTessFidMadre", "@DataEmissione",
             "@DataPrimaSpesa", "@DataUltimaSpesa", "@DataCreazione", "@DataScadenza",
             "@FLModificato", "@Nota", "@PassPhrase", "@TimeStampCol", "@IDTessFid"}
-        STP.ParametersValue = {Item.Codice, Item.IDCategoriaTessFid, Item.IDCircuitoTessFid, CInt(Item.Stato).ToString("D"),
+        STP.ParametersValue = {Item.Codice, Item.IDCategoriaTessFid, Item.IDCircuitoTessFid, Item.Stato.ToString("D"),
             Item.IDClienteFid, Item.IDPV, Item.IDTessFidMadre, Item.DataEmissione,
             Item.DataPrimaSpesa, Item.DataUltimaSpesa, Item.DataCreazione, Item.DataScadenza,
             Item.Modificato, Item.Nota, _strPassPhrase, Nothing, -1}
@@ -371,7 +371,7 @@ Public Class TessereFid
             "@DataPrimaSpesa", "@DataUltimaSpesa", "@DataCreazione", "@DataScadenza",
             "@FLModificato", "@Nota", "@PassPhrase", "@OriginalTimeStampCol", "@TimeStampCol"}
         STP.ParametersValue = {Item.ID, Item.Codice, Item.IDCategoriaTessFid, Item.IDCircuitoTessFid,
-            CInt(Item.Stato).ToString("D"), Item.IDClienteFid, Item.IDPV, Item.IDTessFidMadre, Item.DataEmissione,
+            Item.Stato.ToString("D"), Item.IDClienteFid, Item.IDPV, Item.IDTessFidMadre, Item.DataEmissione,
             Item.DataPrimaSpesa, Item.DataUltimaSpesa, Item.DataCreazione, Item.DataScadenza,
             Item.Modificato, Item.Nota, _strPassPhrase, Item.TimeStamp, Nothing}
 
