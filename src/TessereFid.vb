@@ -296,14 +296,14 @@ Public Class TessereFid
         Dim strSql As String =
             String.Format("SELECT {0}.*, {1} AS {2}, ", ViewName, strSelectIDClienteFidDecrypted, TableField_IDClienteFidEncoded) +
             If(IDUtente = -1, String.Format("dbo.ufnGetLocDescrInfoComune(0, 22, {0})", TableField_CodStato), String.Format("dbo.ufnGetLocDescrInfoComune(Utente.CodLingua, 22, {0})", TableField_CodStato)) + String.Format(" AS {0}, ", TableField_DescrStatoTessFid) +
-            String.Format("ISNULL({0}.{1}, '-1') AS {2}, ", "ClienteFidelity", "Codice", TableField_CodiceClienteFid) +
-            String.Format("ISNULL({0}.{1}, 'Cliente') AS {2}, ", "ClienteFidelity", "Nome", "Nome") +
-            String.Format("ISNULL({0}.{1}, 'Fidelity') AS {2}, ", "ClienteFidelity", "Cognome", "Cognome") +
-            String.Format("ISNULL({0}.{1}, '19000101') AS {2} ", "ClienteFidelity", TableField_DataNascita, TableField_DataNascita) +
+            String.Format("ISNULL({0}.{1}, '-1') AS {2}, ", ClientiFid.TableName, ClientiFid.TableField_Codice, TableField_CodiceClienteFid) +
+            String.Format("ISNULL({0}.{1}, 'Cliente') AS {2}, ", ClientiFid.TableName, ClientiFid.TableField_Nome, TableField_Nome) +
+            String.Format("ISNULL({0}.{1}, 'Fidelity') AS {2}, ", ClientiFid.TableName, ClientiFid.TableField_Cognome, TableField_Cognome) +
+            String.Format("ISNULL({0}.{1}, '19000101') AS {2} ", ClientiFid.TableName, TableField_DataNascita, TableField_DataNascita) +
             String.Format("From {0} ", ViewName) +
             If(IDUtente = -1, String.Empty, String.Format("INNER JOIN Utente On Utente.IDUtente = {0} ", IDUtente)) +
-            String.Format("LEFT JOIN {0} ", "ClienteFidelity") +
-            String.Format("ON {0}.{1} = {2} ", "ClienteFidelity", TableField_IDClienteFid, strSelectIDClienteFidDecrypted) +
+            String.Format("LEFT JOIN {0} ", ClientiFid.TableName) +
+            String.Format("ON {0}.{1} = {2} ", ClientiFid.TableName, TableField_IDClienteFid, strSelectIDClienteFidDecrypted) +
             String.Format("WHERE {0} = {1} ", TableField_ID, IDTessFid)
 
         Dim r As SqlClient.SqlDataReader
@@ -336,8 +336,8 @@ Public Class TessereFid
             tf.CodCategoria = r(TableField_CodCatTessFid).ToString
             tf.CodCircuito = r(TableField_CodCircuitoTessFid).ToString
             tf.CodPV = r(TableField_CodPV).ToString
-            tf.Cognome = r("Cognome").ToString
-            tf.Nome = r("Nome").ToString
+            tf.Cognome = r(TableField_Cognome).ToString
+            tf.Nome = r(TableField_Nome).ToString
             tf.Nota = r("Nota").ToString
             tf.CodTessFidMadre = r(TableField_CodTessFidMadre).ToString
         End If
@@ -388,10 +388,10 @@ Public Class TessereFid
         Dim strFields() As String = {
                                 String.Format("{0}.*", ViewName),
                                 String.Format("{0} AS {1}", strSelectIDClienteFidDecrypted, TableField_IDClienteFidEncoded),
-                                String.Format("ISNULL({0}.{1}, -1) AS {2}", "ClienteFidelity", "Codice", TableField_CodiceClienteFid),
-                                String.Format("ISNULL({0}.{1}, 'Cliente') AS {2}", "ClienteFidelity", "Nome", "Nome"),
-                                String.Format("ISNULL({0}.{1}, 'Fidelity') AS {2}", "ClienteFidelity", "Cognome", "Cognome"),
-                                String.Format("ISNULL({0}.{1}, '19000101') AS {2}", "ClienteFidelity", TableField_DataNascita, TableField_DataNascita),
+                                String.Format("ISNULL({0}.{1}, -1) AS {2}", ClientiFid.TableName, ClientiFid.TableField_Codice, TableField_CodiceClienteFid),
+                                String.Format("ISNULL({0}.{1}, 'Cliente') AS {2}", ClientiFid.TableName, ClientiFid.TableField_Nome, TableField_Nome),
+                                String.Format("ISNULL({0}.{1}, 'Fidelity') AS {2}", ClientiFid.TableName, ClientiFid.TableField_Cognome, TableField_Cognome),
+                                String.Format("ISNULL({0}.{1}, '19000101') AS {2}", ClientiFid.TableName, TableField_DataNascita, TableField_DataNascita),
                                 If(IDUtente = -1,
                                    String.Format("dbo.ufnGetLocDescrInfoComune(0, 22, {0}) AS {1}", TableField_CodStato, TableField_DescrStatoTessFid),
                                    String.Format("dbo.ufnGetLocDescrInfoComune(Utente.CodLingua, 22, {0}) AS {1}", TableField_CodStato, TableField_DescrStatoTessFid))
@@ -399,7 +399,7 @@ Public Class TessereFid
         Dim strJoinUtente As String = If(IDUtente = -1, String.Empty,
                                             String.Format("INNER JOIN Utente On Utente.IDUtente = {0}", IDUtente))
         Dim strJoinClienteFid As String = String.Format("LEFT JOIN {0} On {1}.{2} = {3}",
-                                          "ClienteFidelity", "ClienteFidelity", TableField_IDClienteFid, strSelectIDClienteFidDecrypted)
+                                          ClientiFid.TableName, ClientiFid.TableName, TableField_IDClienteFid, strSelectIDClienteFidDecrypted)
         Dim strSelect As String = String.Format("WITH tmp As (SELECT {0} FROM {1} {2} {3})",
                                                 String.Join(",", strFields), ViewName, strJoinClienteFid, strJoinUtente)
         Return strSelect
@@ -436,13 +436,13 @@ Public Class TessereFid
             _strPassPhrase, TableName, TableField_IDClienteFid)
         Dim strSql As String =
             String.Format("SELECT {0}.{1}, {2} AS {3}, ", TableName, TableField_ID, strSelectIDClienteFidDecrypted, TableField_IDClienteFidEncoded) +
-            String.Format("ISNULL({0}.{1}, '-1') AS {2}, ", "ClienteFidelity", "Codice", TableField_CodiceClienteFid) +
-            String.Format("ISNULL({0}.{1}, 'Cliente') AS {2}, ", "ClienteFidelity", "Nome", "Nome") +
-            String.Format("ISNULL({0}.{1}, 'Fidelity') AS {2}, ", "ClienteFidelity", "Cognome", "Cognome") +
-            String.Format("ISNULL({0}.{1}, '19000101') AS {2} ", "ClienteFidelity", TableField_DataNascita, TableField_DataNascita) +
+            String.Format("ISNULL({0}.{1}, '-1') AS {2}, ", ClientiFid.TableName, ClientiFid.TableField_Codice, TableField_CodiceClienteFid) +
+            String.Format("ISNULL({0}.{1}, 'Cliente') AS {2}, ", ClientiFid.TableName, ClientiFid.TableField_Nome, TableField_Nome) +
+            String.Format("ISNULL({0}.{1}, 'Fidelity') AS {2}, ", ClientiFid.TableName, ClientiFid.TableField_Cognome, TableField_Cognome) +
+            String.Format("ISNULL({0}.{1}, '19000101') AS {2} ", ClientiFid.TableName, TableField_DataNascita, TableField_DataNascita) +
             String.Format("From {0} ", TableName) +
-            String.Format("LEFT JOIN {0} ", "ClienteFidelity") +
-            String.Format("ON {0}.{1} = {2}", "ClienteFidelity", TableField_IDClienteFid, strSelectIDClienteFidDecrypted)
+            String.Format("LEFT JOIN {0} ", ClientiFid.TableName) +
+            String.Format("ON {0}.{1} = {2}", ClientiFid.TableName, TableField_IDClienteFid, strSelectIDClienteFidDecrypted)
         strSql = String.Format("WITH tmp AS ({0}) SELECT COUNT(*) FROM tmp", strSql)
         If Not String.IsNullOrWhiteSpace(Filter) Then strSql += " WHERE " + Filter
 
@@ -479,13 +479,13 @@ Public Class TessereFid
             _strPassPhrase, ViewName, TableField_IDClienteFid)
         Dim strSqlSelect As String =
             String.Format("SELECT {0}.*, {1} AS {2},", ViewName, strSelectIDClienteFidDecrypted, TableField_IDClienteFidEncoded) +
-            String.Format("ISNULL({0}.{1}, '-1') AS {2}, ", "ClienteFidelity", "Codice", TableField_CodiceClienteFid) +
-            String.Format("ISNULL({0}.{1}, 'Cliente') AS {2}, ", "ClienteFidelity", "Nome", "Nome") +
-            String.Format("ISNULL({0}.{1}, 'Fidelity') AS {2}, ", "ClienteFidelity", "Cognome", "Cognome") +
-            String.Format("ISNULL({0}.{1}, '19000101') AS {2} ", "ClienteFidelity", TableField_DataNascita, TableField_DataNascita) +
+            String.Format("ISNULL({0}.{1}, '-1') AS {2}, ", ClientiFid.TableName, ClientiFid.TableField_Codice, TableField_CodiceClienteFid) +
+            String.Format("ISNULL({0}.{1}, 'Cliente') AS {2}, ", ClientiFid.TableName, ClientiFid.TableField_Nome, TableField_Nome) +
+            String.Format("ISNULL({0}.{1}, 'Fidelity') AS {2}, ", ClientiFid.TableName, ClientiFid.TableField_Cognome, TableField_Cognome) +
+            String.Format("ISNULL({0}.{1}, '19000101') AS {2} ", ClientiFid.TableName, TableField_DataNascita, TableField_DataNascita) +
             String.Format("From {0} ", ViewName) +
-            String.Format("LEFT JOIN {0} ", "ClienteFidelity") +
-            String.Format("ON {0}.{1} = {2}", "ClienteFidelity", TableField_IDClienteFid, strSelectIDClienteFidDecrypted)
+            String.Format("LEFT JOIN {0} ", ClientiFid.TableName) +
+            String.Format("ON {0}.{1} = {2}", ClientiFid.TableName, TableField_IDClienteFid, strSelectIDClienteFidDecrypted)
 
         If String.IsNullOrEmpty(Sort) Then Sort = TableField_Codice
         Dim strSqlCountAndRowNumber As String = String.Format(
