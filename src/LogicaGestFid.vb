@@ -29,7 +29,7 @@ Public Class LogicaGestFid
         If IDPV = -1 Then Return AssegnazionePuntiManualiResult.IDPVErrato
         If IDAccumulatoreFid = -1 Then Return AssegnazionePuntiManualiResult.IDAccumulatoreErrato
 
-        Using TEsFidMovs As New TessFidMovimenti(_DBParams)
+        Using TessFidMovs As New TessFidMovimenti(_DBParams)
             Dim TessFidMovimento As TessFidMovimenti.TessFidMovimento = Nothing
             TessFidMovimento.SetDefault()
             TessFidMovimento.IDTessFid = IDTessFid
@@ -45,7 +45,7 @@ Public Class LogicaGestFid
             TessFidMovimento.IDRitiroArtPremio = -1
             TessFidMovimento.Valore = Punti
             TessFidMovimento.Nota = Nota
-            TEsFidMovs.AddItem(TessFidMovimento)
+            TessFidMovs.AddItem(TessFidMovimento)
         End Using
 
         Return AssegnazionePuntiManualiResult.OK
@@ -54,7 +54,7 @@ Public Class LogicaGestFid
     Public Function GetDatasetTessereFidelity(ByVal IDPV As Integer) As DataSet
         Dim _ret As New DataSet
         Using RacFids As New RaccolteFid(_DBParams),
-                CircuiFids As New CircuitiTessFid(_DBParams),
+                CircuitiFids As New CircuitiTessFid(_DBParams),
                 ClienteFids As New ClientiFid(_DBParams),
                 TessFidItems As New TessereFid(_DBParams, _strPassPhrase),
                 AccumulatoriFids As New AccumulatoriFidelity(_DBParams),
@@ -62,16 +62,16 @@ Public Class LogicaGestFid
                 CategorieFids As New CategorieTessFid(_DBParams),
                 TessFidMovItems As New TessFidMovimenti(_DBParams)
             With _ret
-                Dim TempTable As DataTable = RacFids.ItemList(Nothing, Nothing, Nothing)
-                TempTable.TableName = "RaccoltaFidelity"
-                Dim TempTable2 As DataTable = AccumulatoriFids.ItemList(Nothing, Nothing, Nothing)
-                TempTable2.TableName = "AccumulatoreFidelity"
-                Dim TempTable3 As DataTable = CategorieFids.ItemList(Nothing, Nothing, Nothing)
-                TempTable3.TableName = "CategoriaTessereFidelity"
-                Dim TempTable4 As DataTable = CircuiFids.ItemList(Nothing, Nothing, Nothing)
-                TempTable4.TableName = "CircuitoTessereFidelity"
-                Dim TempTable5 As DataTable = ClienteFids.ItemList(Nothing, Nothing, Nothing)
-                TempTable5.TableName = "ClienteFidelity"
+                Dim RaccolteTable As DataTable = RacFids.ItemList(Nothing, Nothing, Nothing)
+                RaccolteTable.TableName = "RaccoltaFidelity"
+                Dim AccumulatoriTable As DataTable = AccumulatoriFids.ItemList(Nothing, Nothing, Nothing)
+                AccumulatoriTable.TableName = "AccumulatoreFidelity"
+                Dim CategorieTable As DataTable = CategorieFids.ItemList(Nothing, Nothing, Nothing)
+                CategorieTable.TableName = "CategoriaTessereFidelity"
+                Dim CircuitiTable As DataTable = CircuitiFids.ItemList(Nothing, Nothing, Nothing)
+                CircuitiTable.TableName = "CircuitoTessereFidelity"
+                Dim ClientiTable As DataTable = ClienteFids.ItemList(Nothing, Nothing, Nothing)
+                ClientiTable.TableName = "ClienteFidelity"
                 Dim Filter As String = Nothing
                 Dim Sort As String
                 If IDPV <> -1 Then
@@ -83,8 +83,8 @@ Public Class LogicaGestFid
                 Sort = "" &
                  TessereFid.TableField_IDClienteFidEncoded & "," &
                  TessereFid.TableField_Codice
-                Dim TempTable6 As DataTable = TessFidItems.ItemList(Nothing, Filter, Sort, -1)
-                TempTable6.TableName = "TesseraFidelity"
+                Dim TessereTable As DataTable = TessFidItems.ItemList(Nothing, Filter, Sort, -1)
+                TessereTable.TableName = "TesseraFidelity"
                 If Not String.IsNullOrEmpty(Filter) Then Filter += " AND "
                 Filter += "" &
                  AccumulatoreFidelity_Saldi.TableField_DataInizioRaccoltaFid &
@@ -96,8 +96,8 @@ Public Class LogicaGestFid
                 Sort = "" &
                  AccumulatoreFidelity_Saldi.TableField_PrioritaCasseRaccoltaFid & ", " &
                  AccumulatoreFidelity_Saldi.TableField_DataInizioRaccoltaFid & " DESC"
-                Dim TempTable7 As DataTable = AccumulatoreFid_Saldis.ItemList(Nothing, Filter, Sort)
-                TempTable7.TableName = "AccumulatoreFidelity_Saldo"
+                Dim SaldiTable As DataTable = AccumulatoreFid_Saldis.ItemList(Nothing, Filter, Sort)
+                SaldiTable.TableName = "AccumulatoreFidelity_Saldo"
                 Filter = String.Empty
                 If IDPV <> -1 Then
                     Filter += "" &
@@ -114,16 +114,16 @@ Public Class LogicaGestFid
                  " = 0"
                 Sort = "" &
                  TessFidMovimenti.TableField_Data
-                Dim TempTable8 As DataTable = TessFidMovItems.ItemList(Nothing, Filter, Sort)
-                TempTable8.TableName = "TesseraFidelity_Movimenti"
-                .Tables.Add(TempTable)
-                .Tables.Add(TempTable2)
-                .Tables.Add(TempTable4)
-                .Tables.Add(TempTable3)
-                .Tables.Add(TempTable5)
-                .Tables.Add(TempTable6)
-                .Tables.Add(TempTable7)
-                .Tables.Add(TempTable8)
+                Dim MovimentiTable As DataTable = TessFidMovItems.ItemList(Nothing, Filter, Sort)
+                MovimentiTable.TableName = "TesseraFidelity_Movimenti"
+                .Tables.Add(RaccolteTable)
+                .Tables.Add(AccumulatoriTable)
+                .Tables.Add(CircuitiTable)
+                .Tables.Add(CategorieTable)
+                .Tables.Add(ClientiTable)
+                .Tables.Add(TessereTable)
+                .Tables.Add(SaldiTable)
+                .Tables.Add(MovimentiTable)
                 .Relations.Add(TableRelName_RaccolteFidelity_AccumulatoriFidelity,
                                    .Tables("RaccoltaFidelity").Columns(RaccolteFid.TableField_ID),
                                    .Tables("AccumulatoreFidelity").Columns(RaccolteFid.TableField_ID))
