@@ -75,33 +75,28 @@ Public Class LogicaGestFid
                 Dim Filter As String = Nothing
                 Dim Sort As String
                 If IDPV <> -1 Then
-                    Filter = "" &
-                     TessereFid.TableField_IDPV &
+                    Filter = TessereFid.TableField_IDPV &
                      " = " &
                      IDPV
                 End If
-                Sort = "" &
-                 TessereFid.TableField_IDClienteFidEncoded & "," &
+                Sort = TessereFid.TableField_IDClienteFidEncoded & "," &
                  TessereFid.TableField_Codice
                 Dim TessereTable As DataTable = TessFidItems.ItemList(Nothing, Filter, Sort, -1)
                 TessereTable.TableName = "TesseraFidelity"
                 If Not String.IsNullOrEmpty(Filter) Then Filter += " AND "
-                Filter += "" &
-                 AccumulatoreFidelity_Saldi.TableField_DataInizioRaccoltaFid &
+                Filter += AccumulatoreFidelity_Saldi.TableField_DataInizioRaccoltaFid &
                  " <= '" &
                  Now.Date.ToString("yyyyMMdd") &
                  "' AND " &
                  AccumulatoreFidelity_Saldi.TableField_FLSaldoCasse &
                  " = 1"
-                Sort = "" &
-                 AccumulatoreFidelity_Saldi.TableField_PrioritaCasseRaccoltaFid & ", " &
+                Sort = AccumulatoreFidelity_Saldi.TableField_PrioritaCasseRaccoltaFid & ", " &
                  AccumulatoreFidelity_Saldi.TableField_DataInizioRaccoltaFid & " DESC"
                 Dim SaldiTable As DataTable = AccumulatoreFid_Saldis.ItemList(Nothing, Filter, Sort)
                 SaldiTable.TableName = "AccumulatoreFidelity_Saldo"
                 Filter = String.Empty
                 If IDPV <> -1 Then
-                    Filter += "" &
-                     TessFidMovimenti.TableField_IDPVDest &
+                    Filter += TessFidMovimenti.TableField_IDPVDest &
                      " = " &
                      IDPV &
                      " AND " &
@@ -109,11 +104,9 @@ Public Class LogicaGestFid
                      " IN (2,3)"
                 End If
                 If Not String.IsNullOrEmpty(Filter) Then Filter += " AND "
-                Filter += "" &
-                 TessFidMovimenti.TableField_FLEsportato &
+                Filter += TessFidMovimenti.TableField_FLEsportato &
                  " = 0"
-                Sort = "" &
-                 TessFidMovimenti.TableField_Data
+                Sort = TessFidMovimenti.TableField_Data
                 Dim MovimentiTable As DataTable = TessFidMovItems.ItemList(Nothing, Filter, Sort)
                 MovimentiTable.TableName = "TesseraFidelity_Movimenti"
                 .Tables.Add(RaccolteTable)
