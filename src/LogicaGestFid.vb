@@ -100,8 +100,8 @@ Public Class LogicaGestFid
                      " = " &
                      IDPV &
                      " AND " &
-                     "CodContatoreSaldo" &
-                     " IN (2,3)"
+                     TessFidMovimenti.TableField_CodContatoreSaldo &
+                     " IN (" & TessFidMovimenti.ContatoreSaldo.Circolarita.ToString("D") & "," & TessFidMovimenti.ContatoreSaldo.Manuali.ToString("D") & ")"
                 End If
                 If Not String.IsNullOrEmpty(Filter) Then Filter += " AND "
                 Filter += TessFidMovimenti.TableField_FLEsportato &
@@ -121,8 +121,8 @@ Public Class LogicaGestFid
                                    .Tables("RaccoltaFidelity").Columns(RaccolteFid.TableField_ID),
                                    .Tables("AccumulatoreFidelity").Columns(RaccolteFid.TableField_ID))
                 .Relations.Add(TableRelName_TessereFidelity_SaldoAccumulatoreFidelity,
-                                   .Tables("TesseraFidelity").Columns("IDTessFid"),
-                                   .Tables("AccumulatoreFidelity_Saldo").Columns("IDTessFid"))
+                                   .Tables("TesseraFidelity").Columns(TessereFid.TableField_ID),
+                                   .Tables("AccumulatoreFidelity_Saldo").Columns(AccumulatoreFidelity_Saldi.TableField_IDTessFid))
             End With
         End Using
         Return _ret
@@ -136,8 +136,8 @@ Public Class LogicaGestFid
             Dim Fields(-1) As String
             ReDim Preserve Fields(Fields.Length)
             Fields(UBound(Fields)) = String.Format("ISNULL({0}.{1}, '') AS Codice",
-                                                   "viewTesseraFidelity",
-                                                   "Codice")
+                                                   TessereFid.ViewName,
+                                                   TessereFid.TableField_Codice)
             ReDim Preserve Fields(Fields.Length)
             Fields(UBound(Fields)) = String.Format("ISNULL({0}, '19000101') AS {0}",
                                                    TessereFid.TableField_DataEmissione)
@@ -146,35 +146,35 @@ Public Class LogicaGestFid
                                                    TessereFid.TableField_DataScadenza)
             ReDim Preserve Fields(Fields.Length)
             Fields(UBound(Fields)) = String.Format("ISNULL({0}, '') AS {0}",
-                                                   "DescrCatTessFid")
+                                                   TessereFid.TableField_DescrCatTessFid)
             ReDim Preserve Fields(Fields.Length)
             Fields(UBound(Fields)) = String.Format("ISNULL({0}, '') AS {0}",
-                                                   "DescrCircuitoTessFid")
+                                                   TessereFid.TableField_DescrCircuitoTessFid)
             If IDUtente = -1 Then
                 ReDim Preserve Fields(Fields.Length)
                 Fields(UBound(Fields)) = String.Format("dbo.ufnGetLocDescrInfoComune(0, 22, {0}, 0) AS {1}",
-                                                       "CodStato",
-                                                       "DescrStatoTessFid")
+                                                       TessereFid.TableField_CodStato,
+                                                       TessereFid.TableField_DescrStatoTessFid)
             Else
                 ReDim Preserve Fields(Fields.Length)
                 Fields(UBound(Fields)) = String.Format("dbo.ufnGetLocDescrInfoComune(Utente.CodLingua, 22, {0}) AS {1}",
-                                                       "CodStato",
-                                                       "DescrStatoTessFid")
+                                                       TessereFid.TableField_CodStato,
+                                                       TessereFid.TableField_DescrStatoTessFid)
             End If
             ReDim Preserve Fields(Fields.Length)
             Fields(UBound(Fields)) = String.Format("{0}.*",
-                                                   "viewClienteFidelity")
+                                                   ClientiFid.ViewName)
 
             SQLQuery = String.Format("SELECT {0} FROM {1} ",
                                      String.Join(",", Fields),
-                                     "viewClienteFidelity")
+                                     ClientiFid.ViewName)
             SQLQuery += String.Format(" LEFT JOIN {0} ON CAST(DECRYPTBYPASSPHRASE('{1}', {2}.{3}) AS VARCHAR(MAX)) = {4}.{5}",
-                                        "viewTesseraFidelity",
+                                        TessereFid.ViewName,
                                         _strPassPhrase,
-                                        "viewTesseraFidelity",
-                                        "IDClienteFid",
-                                        "viewClienteFidelity",
-                                        "IDClienteFid")
+                                        TessereFid.ViewName,
+                                        TessereFid.TableField_IDClienteFid,
+                                        ClientiFid.ViewName,
+                                        ClientiFid.TableField_ID)
             If IDUtente <> -1 Then SQLQuery += String.Format(" INNER JOIN Utente On Utente.IDUtente = {0}",
                                        IDUtente)
             If Not String.IsNullOrEmpty(Filter) Then SQLQuery += " WHERE " & Filter
