@@ -33,7 +33,7 @@ Public Class CircuitiTessFid
     Private _DBConn As SqlConnection = Nothing
 
     Public Function GetItemID(ByVal Codice As String) As Integer
-        Dim IDCirucitoTessFid As Integer = -1
+        Dim IDCircuitoTessFid As Integer = -1
 
         Dim SQLQuery As String = String.Format("SELECT IDCircuitoTessFid FROM {0} WHERE Codice = '{1}'", TableName, Codice.Trim().Replace("'", "''"))
 
@@ -41,10 +41,10 @@ Public Class CircuitiTessFid
         Dim ret As Object = objSQLSrv.ExecuteScalar(SQLQuery, _DBConn)
 
         If ret IsNot Nothing Then
-            IDCirucitoTessFid = ret
+            IDCircuitoTessFid = ret
         End If
 
-        Return IDCirucitoTessFid
+        Return IDCircuitoTessFid
     End Function
 
     Public Function GetItem(ByVal IDCircuitoTessFid As Integer) As CircuitoTessFid
