@@ -27,7 +27,7 @@ Public Class ClienteFidConsensi
             IDClienteFid = -1
             IDConsensoFid = -1
             Consenso = False
-            [Data] = New Date(1900, 1, 1)
+            Data = New Date(1900, 1, 1)
             TimeStamp = Nothing
         End Sub
     End Structure

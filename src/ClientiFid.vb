@@ -97,8 +97,8 @@ Public Class ClientiFid
         NonDichiarato = 1
         NubileCelibe
         Sposato
-        [Convivente]
-        [SeparatoDivorziato]
+        Convivente
+        SeparatoDivorziato
         Vedovo
     End Enum
 
