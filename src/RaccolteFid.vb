@@ -85,7 +85,7 @@ Public Class RaccolteFid
         If _ret = -1 AndAlso MakeItem Then
             Dim item_raccolta_Fid As RaccoltaFid = Nothing
             item_raccolta_Fid.SetDefault()
-            item_raccolta_Fid.Codice = Codice.ToString
+            item_raccolta_Fid.Codice = Codice
             item_raccolta_Fid.Descrizione = "Raccolta Fidelity " & Codice
             AddItem(item_raccolta_Fid)
             _ret = item_raccolta_Fid.ID
